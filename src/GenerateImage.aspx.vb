@@ -6,7 +6,6 @@ Imports System.ComponentModel
 Imports System.Web
 Imports System.Web.SessionState
 Imports System.Web.UI
-Imports System.Web.UI.WebControls
 Imports System.Web.UI.HtmlControls
 Imports IDAutomation.PDF417ServerControl
 

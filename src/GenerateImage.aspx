@@ -1,0 +1,1 @@
+<%@ Page Inherits="PDF417StreamVB.GenerateImage" ContentType="image/gif" %><%@ Register TagPrefix="cc1" Namespace="IDAutomation.PDF417ServerControl" Assembly="IDAutomation.PDF417ServerControl" %><cc1:PDF417Barcode id="PDF417Barcode1" runat="server" />
