@@ -61,18 +61,23 @@ Public Class PDF417Barcode
             hints(EncodeHintType.PDF417_MACRO_META_DATA) = New PDF417MacroMetadata() With {.SegmentIndex = 0, .SegmentCount = 1, .FileId = "000", .IsLastSegment = True}
         End If
         Dim matrix = New PDF417Writer().encode(data, BarcodeFormat.PDF_417, 0, 0, hints)
+        ' The start pattern's first bar runs down the left of every row; where it doesn't, the writer
+        ' has turned a symbol taller than wide a quarter turn counterclockwise, and it is read back turned.
+        Dim sideways = Enumerable.Range(0, matrix.Height).Any(Function(y) Not matrix(0, y))
+        Dim columns = If(sideways, matrix.Height, matrix.Width)
+        Dim rows = If(sideways, matrix.Width, matrix.Height)
 
         Dim bar As Integer = Math.Max(1, CInt(Math.Round(XDimensionCM * ImageResolution / 2.54)))
         Dim rowHeight As Integer = Math.Max(1, CInt(Math.Round(bar * XtoYRatio)))
         Dim left As Integer = CInt(Math.Round(LeftMarginCM * ImageResolution / 2.54))
         Dim top As Integer = CInt(Math.Round(TopMarginCM * ImageResolution / 2.54))
-        Dim bmp As New Bitmap(matrix.Width * bar + 2 * left, matrix.Height * rowHeight + 2 * top)
+        Dim bmp As New Bitmap(columns * bar + 2 * left, rows * rowHeight + 2 * top)
         bmp.SetResolution(ImageResolution, ImageResolution)
         Using g = Graphics.FromImage(bmp)
             g.Clear(Color.White)
-            For y = 0 To matrix.Height - 1
-                For x = 0 To matrix.Width - 1
-                    If matrix(x, y) Then g.FillRectangle(Brushes.Black, left + x * bar, top + y * rowHeight, bar, rowHeight)
+            For y = 0 To rows - 1
+                For x = 0 To columns - 1
+                    If If(sideways, matrix(y, matrix.Height - 1 - x), matrix(x, y)) Then g.FillRectangle(Brushes.Black, left + x * bar, top + y * rowHeight, bar, rowHeight)
                 Next
             Next
         End Using

@@ -132,6 +132,10 @@ Public Class GenerateImageTests
             Assert.Equal(10 * (17 * 3 + 1), Image(Unit & "COL=1&TRN=" & yes).Width)
             Assert.Equal("A", Decode("Barcode=~d065&PT=" & yes).Text)
         Next
+        ' More rows than modules across: still drawn upright, the start pattern's 8-module bar on the left.
+        Dim tall = Image(Unit & "COL=1&ECL=0&TRN=Y&Barcode=" & New String("A"c, 150))
+        Assert.Equal(10 * (17 * 3 + 1), tall.Width)
+        Assert.Equal(Color.Black.ToArgb(), tall.GetPixel(75, 0).ToArgb())
         For Each no In {"YES", "1"}
             Assert.Equal(10 * (17 * 5 + 1), Image(Unit & "COL=1&TRN=" & no).Width)
             Assert.Equal("~d065", Decode("Barcode=~d065&PT=" & no).Text)
