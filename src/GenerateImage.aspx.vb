@@ -161,12 +161,18 @@ Public Class GenerateImage
         ' This must stay last because the bitmap is drawn from the properties set above. Only the
         ' exact text JPEG gives JPEG; other text, including jpeg, gives GIF.
         If Request.Params.Get("FORMAT") = "" Or Request.Params.Get("FORMAT") = Nothing Then
-            CType(PDF417Barcode1.GetBitmapImageForBinaryStream(), Image).Save(Response.OutputStream, ImageFormat.Gif)
+            Using bitmap As Image = CType(PDF417Barcode1.GetBitmapImageForBinaryStream(), Image)
+                bitmap.Save(Response.OutputStream, ImageFormat.Gif)
+            End Using
         Else
             If Request.Params.Get("FORMAT").Equals("JPEG") Then
-                CType(PDF417Barcode1.GetBitmapImageForBinaryStream(), Image).Save(Response.OutputStream, ImageFormat.Jpeg)
+                Using bitmap As Image = CType(PDF417Barcode1.GetBitmapImageForBinaryStream(), Image)
+                    bitmap.Save(Response.OutputStream, ImageFormat.Jpeg)
+                End Using
             Else
-                CType(PDF417Barcode1.GetBitmapImageForBinaryStream(), Image).Save(Response.OutputStream, ImageFormat.Gif)
+                Using bitmap As Image = CType(PDF417Barcode1.GetBitmapImageForBinaryStream(), Image)
+                    bitmap.Save(Response.OutputStream, ImageFormat.Gif)
+                End Using
             End If
         End If
 
