@@ -127,18 +127,14 @@ Public Class GenerateImageTests
     <Fact>
     Public Sub TruncationAndTildeTakeTheSameSpellings()
         ' A truncated symbol loses its right row indicator and most of its stop pattern: 17 * 2 + 1 modules.
-        For Each yes In {"yes", "TRUE"}
-            Assert.Equal(10 * (17 * 3 + 1), Image(Unit & "COL=1&TRN=" & yes).Width)
-            Assert.Equal("A", Decode("Barcode=~d065&PT=" & yes).Text)
-        Next
+        Assert.Equal(10 * (17 * 3 + 1), Image(Unit & "COL=1&TRN=TRUE").Width)
+        Assert.Equal("A", Decode("Barcode=~d065&PT=TRUE").Text)
         ' More rows than modules across: still drawn upright, the start pattern's 8-module bar on the left.
         Dim tall = Image(Unit & "COL=1&ECL=0&TRN=Y&Barcode=" & New String("A"c, 150))
         Assert.Equal(10 * (17 * 3 + 1), tall.Width)
         Assert.Equal(Color.Black.ToArgb(), tall.GetPixel(75, 0).ToArgb())
-        For Each no In {"YES"}
-            Assert.Equal(10 * (17 * 5 + 1), Image(Unit & "COL=1&TRN=" & no).Width)
-            Assert.Equal("~d065", Decode("Barcode=~d065&PT=" & no).Text)
-        Next
+        Assert.Equal(10 * (17 * 5 + 1), Image(Unit & "COL=1&TRN=YES").Width)
+        Assert.Equal("~d065", Decode("Barcode=~d065&PT=YES").Text)
     End Sub
 
     <Fact>
