@@ -29,8 +29,6 @@ Public Class GenerateImage
 
     ' Update the values that you pass for defaults.
     Private Sub Page_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
-        Dim trues As Boolean = True
-
         ' VB's = treats Nothing as an empty string, so a missing or empty parameter keeps the
         ' control's own value. The same test guards each parameter below.
         If Request.Params.Get("Barcode") = "" Or Request.Params.Get("Barcode") = Nothing Then
@@ -103,7 +101,7 @@ Public Class GenerateImage
 
             ' Equals is case-sensitive. Only Y, y, Yes, yes, True, TRUE and true turn truncation
             ' on; other text, such as YES or 1, turns it off.
-            If Option1.Equals("Y") = trues Or Option1.Equals("Yes") = trues Or Option1.Equals("True") = trues Or Option1.Equals("TRUE") = trues Or Option1.Equals("y") Or Option1.Equals("yes") = trues Or Option1.Equals("true") Then
+            If Option1.Equals("Y") Or Option1.Equals("Yes") Or Option1.Equals("True") Or Option1.Equals("TRUE") Or Option1.Equals("y") Or Option1.Equals("yes") Or Option1.Equals("true") Then
                 PDF417Barcode1.Truncated = True
             Else
                 PDF417Barcode1.Truncated = False
@@ -118,7 +116,7 @@ Public Class GenerateImage
             Option1 = Request.Params.Get("PT")
 
             ' Accepts the same spellings as TRN; any other text turns ApplyTilde off.
-            If Option1.Equals("Y") = trues Or Option1.Equals("Yes") = trues Or Option1.Equals("True") = trues Or Option1.Equals("TRUE") = trues Or Option1.Equals("y") Or Option1.Equals("yes") = trues Or Option1.Equals("true") Then
+            If Option1.Equals("Y") Or Option1.Equals("Yes") Or Option1.Equals("True") Or Option1.Equals("TRUE") Or Option1.Equals("y") Or Option1.Equals("yes") Or Option1.Equals("true") Then
                 PDF417Barcode1.ApplyTilde = True
             Else
                 PDF417Barcode1.ApplyTilde = False
