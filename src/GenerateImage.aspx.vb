@@ -159,16 +159,16 @@ Public Class GenerateImage
         ' This must stay last because the bitmap is drawn from the properties set above. Only the
         ' exact text JPEG gives JPEG; other text, including jpeg, gives GIF.
         If Request.Params.Get("FORMAT") = "" Or Request.Params.Get("FORMAT") = Nothing Then
-            Using bitmap As Image = CType(PDF417Barcode1.GetBitmapImageForBinaryStream(), Image)
+            Using bitmap As Image = PDF417Barcode1.GetBitmapImageForBinaryStream()
                 bitmap.Save(Response.OutputStream, ImageFormat.Gif)
             End Using
         Else
             If Request.Params.Get("FORMAT").Equals("JPEG") Then
-                Using bitmap As Image = CType(PDF417Barcode1.GetBitmapImageForBinaryStream(), Image)
+                Using bitmap As Image = PDF417Barcode1.GetBitmapImageForBinaryStream()
                     bitmap.Save(Response.OutputStream, ImageFormat.Jpeg)
                 End Using
             Else
-                Using bitmap As Image = CType(PDF417Barcode1.GetBitmapImageForBinaryStream(), Image)
+                Using bitmap As Image = PDF417Barcode1.GetBitmapImageForBinaryStream()
                     bitmap.Save(Response.OutputStream, ImageFormat.Gif)
                 End Using
             End If
